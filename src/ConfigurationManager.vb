@@ -12,6 +12,7 @@ Public Class PennylaneConfig
     Public Property PaymentCheckAccount As String
     Public Property MiscIncomeAccount As String
     Public Property MiscExpenseAccount As String
+    Public Property UseSandBox As Boolean
 End Class
 
 ''' <summary>
@@ -32,6 +33,7 @@ Public Class ConfigurationManager
         Else
             def.gConfig = New PennylaneConfig
         End If
+        def.gUseSandBox = def.gConfig.UseSandBox
     End Sub
 
     Public Shared Sub WriteConfig()

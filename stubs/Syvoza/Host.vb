@@ -13,12 +13,23 @@ Public Class Host
     <STAThread>
     Public Shared Sub Main(args As String())
         slConnect.defs.gDBConfigMgr.DatabaseFile = args(1)
+        ' Opening a connection creates the tables when the file is new.
+        Using connection = slConnect.defs.gDBConfigMgr.cxString
+            connection.Open()
+        End Using
         Application.Run(New Host(args(0)))
     End Sub
 
     Public Sub New(modulePath As String)
         Text = "Syvoza"
         ClientSize = New Size(560, 260)
+        ' A module's own libraries are found in the module's folder.
+        Dim moduleDir = Path.GetDirectoryName(Path.GetFullPath(modulePath))
+        AddHandler AppDomain.CurrentDomain.AssemblyResolve,
+            Function(sender, e)
+                Dim library = Path.Combine(moduleDir, New AssemblyName(e.Name).Name & ".dll")
+                Return If(File.Exists(library), Assembly.LoadFrom(library), Nothing)
+            End Function
         _module = Assembly.LoadFrom(modulePath)
         _entry = _module.GetType(_module.GetName().Name & ".frmDetail")
         _entry.GetMethod("InitModule").Invoke(Nothing, Nothing)
@@ -34,22 +45,22 @@ Public Class Host
             End If
             Dim page = tabs.TabPages(item.Tab).Controls(0)
             If Not page.Controls.ContainsKey(item.Group) Then
-                Dim box As New GroupBox With {.Name = item.Group, .Text = item.Group, .AutoSize = True}
-                box.Controls.Add(New FlowLayoutPanel With {.Dock = DockStyle.Fill, .AutoSize = True})
-                page.Controls.Add(box)
+                page.Controls.Add(New GroupBox With {.Name = item.Group, .Text = item.Group, .AutoSize = True})
             End If
-            Dim button As New Button With {.Text = item.Caption, .Image = item.Image, .TextImageRelation = TextImageRelation.ImageAboveText, .Size = New Size(100, 70)}
+            Dim group = page.Controls(item.Group)
+            Dim button As New Button With {.Text = item.Caption, .Image = item.Image, .TextImageRelation = TextImageRelation.ImageAboveText,
+                                           .Size = New Size(100, 70), .Location = New Point(6 + 104 * group.Controls.Count, 18)}
             tips.SetToolTip(button, item.ToolTip)
             Dim methodName = item.MethodName
             AddHandler button.Click, Sub() RunCommand(methodName)
-            page.Controls(item.Group).Controls(0).Controls.Add(button)
+            group.Controls.Add(button)
         Next
         Controls.Add(tabs)
 
         ' The host's "day validated" step for a till.
-        Dim tbCaisse As New TextBox With {.Location = New Point(90, 170)}
-        Dim tbMag As New TextBox With {.Location = New Point(90, 200)}
-        Dim btValidate As New Button With {.Text = "Valider la journée", .Location = New Point(220, 184), .AutoSize = True}
+        Dim tbCaisse As New TextBox With {.Location = New Point(110, 170)}
+        Dim tbMag As New TextBox With {.Location = New Point(110, 200)}
+        Dim btValidate As New Button With {.Text = "Valider la journée", .Location = New Point(240, 184), .AutoSize = True}
         AddHandler btValidate.Click, Sub() slCaisse.Defs.SendCaisseStatsHandler(CInt(tbCaisse.Text), CInt(tbMag.Text))
         Controls.AddRange({New Label With {.Text = "Caisse", .Location = New Point(12, 173)}, tbCaisse,
                            New Label With {.Text = "Magasin", .Location = New Point(12, 203)}, tbMag, btValidate})
