@@ -13,6 +13,8 @@ Public Class PennylaneConfig
     Public Property MiscIncomeAccount As String
     Public Property MiscExpenseAccount As String
     Public Property UseSandBox As Boolean
+    ''' <summary>The API's base address, ending with a slash; when absent, the address in PennylaneApiClient.</summary>
+    Public Property ApiBaseUrl As String
 End Class
 
 ''' <summary>

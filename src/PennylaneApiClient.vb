@@ -55,7 +55,7 @@ Public Class PennylaneApiClient
         End If
 
         _httpClient = New HttpClient()
-        _httpClient.BaseAddress = New Uri(API_BASE_URL)
+        _httpClient.BaseAddress = New Uri(If(def.gConfig.ApiBaseUrl, API_BASE_URL))
         ' These default headers go with every request, including the connection test.
         _httpClient.DefaultRequestHeaders.Add("Authorization", $"Bearer {API_TOKEN}")
         _httpClient.DefaultRequestHeaders.Add("Accept", "application/json")

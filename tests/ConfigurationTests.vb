@@ -2,8 +2,7 @@ Public Class ConfigurationTests
     Implements IDisposable
 
     Public Sub New()
-        File.WriteAllText(ConfigFile, "{""JournalId"": ""VT"", ""RevenueAccount20"": ""7062"", ""UseSandBox"": true}")
-        frmDetail.InitModule()
+        StartModule("{""JournalId"": ""VT"", ""RevenueAccount20"": ""7062"", ""UseSandBox"": true}")
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
