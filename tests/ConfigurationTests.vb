@@ -13,20 +13,22 @@ Public Class ConfigurationTests
         Return form.Controls.Find(name, True).Single()
     End Function
 
+    Private Shared Function Configuration() As Task
+        frmDetail.Configuration()
+        Return Task.CompletedTask
+    End Function
+
     <Fact>
     Public Async Function OkShowsTheSavedValuesAndSavesTheNewOnes() As Task
-        Dim title = "", journal = ""
-        Dim closing = WhenShown("Options", Sub(f)
-                                               title = f.Text
-                                               journal = Field(f, "tbCompteJournal").Text
-                                               Field(f, "tbCompteTVA20").Text = "44571009"
-                                               Field(f, "tbCompteMiscExpense").Text = "658"
-                                               CType(f.AcceptButton, Button).PerformClick()
-                                           End Sub)
-        frmDetail.Configuration()
-        Await closing
+        Dim journal = ""
+        Dim windows = Await Answering(AddressOf Configuration, Sub(f)
+                                                                  journal = Field(f, "tbCompteJournal").Text
+                                                                  Field(f, "tbCompteTVA20").Text = "44571009"
+                                                                  Field(f, "tbCompteMiscExpense").Text = "658"
+                                                                  CType(f.AcceptButton, Button).PerformClick()
+                                                              End Sub)
 
-        Assert.Equal("Options (Mode SandBox)", title)
+        Assert.Equal({"Options (Mode SandBox)"}, windows)
         Assert.Equal("VT", journal)
         def.gConfig = Nothing
         ConfigurationManager.ReadConfig()
@@ -37,12 +39,10 @@ Public Class ConfigurationTests
     <Fact>
     Public Async Function CancelSavesNothing() As Task
         Dim before = File.ReadAllText(ConfigFile)
-        Dim closing = WhenShown("Options", Sub(f)
-                                               Field(f, "tbCompteJournal").Text = "changed"
-                                               CType(f.CancelButton, Button).PerformClick()
-                                           End Sub)
-        frmDetail.Configuration()
-        Await closing
+        Await Answering(AddressOf Configuration, Sub(f)
+                                                     Field(f, "tbCompteJournal").Text = "changed"
+                                                     CType(f.CancelButton, Button).PerformClick()
+                                                 End Sub)
 
         Assert.Equal(before, File.ReadAllText(ConfigFile))
         Assert.Equal("VT", def.gConfig.JournalId)

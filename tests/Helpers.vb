@@ -24,25 +24,44 @@ Friend Module Helpers
     End Function
 
     ''' <summary>
-    ''' Waits, on another thread, for a shown window whose title starts with title, then runs action on it on
-    ''' its own thread. The modal windows that the module opens are closed this way.
+    ''' Runs work while another thread hands each window that it shows to answer, on that window's own
+    ''' thread (closing it when no answer is given); gives the titles of those windows.
     ''' </summary>
-    Friend Function WhenShown(title As String, action As Action(Of Form)) As Task
-        Return Task.Run(Sub()
-                            Dim deadline = Now.AddSeconds(30)
-                            Do While Now < deadline
-                                Dim shown As Form = Nothing
-                                Try
-                                    shown = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Visible AndAlso f.Text.StartsWith(title))
-                                Catch ex As InvalidOperationException
-                                End Try
-                                If shown IsNot Nothing Then
-                                    shown.Invoke(Sub() action(shown))
-                                    Return
-                                End If
-                                Thread.Sleep(50)
-                            Loop
-                            Throw New TimeoutException($"No window titled {title}")
-                        End Sub)
+    Friend Async Function Answering(work As Func(Of Task), Optional answer As Action(Of Form) = Nothing) As Task(Of List(Of String))
+        ' The windows run their own loops, so no awaiting here may be sent back to one of them.
+        WindowsFormsSynchronizationContext.AutoInstall = False
+        Dim titles As New List(Of String)
+        Dim done = False
+        Dim watcher = Task.Run(Sub()
+                                   Dim handled As New HashSet(Of Form)
+                                   Do Until done
+                                       Dim shown As Form() = {}
+                                       Try
+                                           shown = Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Visible AndAlso Not handled.Contains(f)).ToArray()
+                                       Catch ex As InvalidOperationException
+                                       End Try
+                                       For Each window In shown
+                                           handled.Add(window)
+                                           window.Invoke(Sub()
+                                                             titles.Add(window.Text)
+                                                             If answer Is Nothing Then window.Close() Else answer(window)
+                                                         End Sub)
+                                       Next
+                                       Thread.Sleep(50)
+                                   Loop
+                               End Sub)
+        Await work()
+        done = True
+        Await watcher
+        Return titles
+    End Function
+
+    ''' <summary>Waits for what an Async Sub of the module started, up to 30 seconds.</summary>
+    Friend Async Function WaitFor(condition As Func(Of Boolean)) As Task
+        Dim deadline = Now.AddSeconds(30)
+        Do Until condition()
+            If Now > deadline Then Throw New TimeoutException()
+            Await Task.Delay(50)
+        Loop
     End Function
 End Module
