@@ -28,7 +28,8 @@ Friend Module Helpers
     ''' thread (closing it when no answer is given); gives the titles of those windows.
     ''' </summary>
     Friend Async Function Answering(work As Func(Of Task), Optional answer As Action(Of Form) = Nothing) As Task(Of List(Of String))
-        ' The windows run their own loops, so no awaiting here may be sent back to one of them.
+        ' The windows run their own loops, so no awaiting here may be sent back to one of them. The answer is
+        ' posted to the window's loop (Mono's Invoke may run it on the calling thread), so it runs after Load.
         WindowsFormsSynchronizationContext.AutoInstall = False
         Dim titles As New List(Of String)
         Dim done = False
@@ -37,15 +38,16 @@ Friend Module Helpers
                                    Do Until done
                                        Dim shown As Form() = {}
                                        Try
-                                           shown = Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Visible AndAlso Not handled.Contains(f)).ToArray()
+                                           shown = Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Visible AndAlso f.IsHandleCreated AndAlso Not handled.Contains(f)).ToArray()
                                        Catch ex As InvalidOperationException
                                        End Try
                                        For Each window In shown
                                            handled.Add(window)
-                                           window.Invoke(Sub()
-                                                             titles.Add(window.Text)
-                                                             If answer Is Nothing Then window.Close() Else answer(window)
-                                                         End Sub)
+                                           window.EndInvoke(window.BeginInvoke(
+                                               Sub()
+                                                   titles.Add(window.Text)
+                                                   If answer Is Nothing Then window.Close() Else answer(window)
+                                               End Sub))
                                        Next
                                        Thread.Sleep(50)
                                    Loop
