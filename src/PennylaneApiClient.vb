@@ -241,12 +241,12 @@ Public Class PennylaneApiClient
             ' that CDec reads under the current culture.
             Dim totalDebit As Decimal = ledgerEntryLines.Sum(Function(l) CDec(l.Debit))
             ' Positive means payments exceed sales plus VAT. Example: payments 120.00, net 100.00,
-            ' VAT 19.50 gives 0.50, credited to the miscellaneous income account. A gap of 0.01 or
-            ' less adds no line.
+            ' VAT 19.50 gives 0.50, credited to the miscellaneous income account. Any gap, even
+            ' 0.01, adds a line, as the API accepts only balanced entries.
             Dim balanceDiff As Decimal = totalDebit - totalCredit
 
             ' 4. Si l'entrée n'est pas équilibrée, ajouter une ligne de compte divers (si nécessaire)
-            If Math.Abs(balanceDiff) > 0.01D Then
+            If Math.Abs(balanceDiff) > 0D Then
                 ' Ajouter une ligne de compte divers pour la différence
                 If balanceDiff > 0 Then
                     ' Dettes en excès sur les paiements, ajouter un compte de crédit
@@ -264,7 +264,7 @@ Public Class PennylaneApiClient
                 Else
                     ' Paiements en excès sur les dettes, ajouter un compte de débit
                     If String.IsNullOrEmpty(MiscellaneousExpenseAccountId) Then
-                        ' As above, this is required only for a negative gap above 0.01.
+                        ' As above, this is required only for a negative gap.
                         Throw New Exception("Compte de dépense divers (658) non configuré")
                     End If
 
@@ -418,8 +418,9 @@ Public Class PennylaneApiClient
     '''Recherche les lignes d'entrée de grand livre existantes depuis Pennylane.
     '''<Summary>
     Private Async Function GetExistingLedgerEntryLinesAsync(entryId As String) As Task(Of List(Of Long))
-        ' Any failure, HTTP or parsing, yields an empty list rather than an exception. Only the
-        ' items of this single response are collected; no further page is requested.
+        ' Any failure, HTTP or parsing, throws, so an update never adds its new lines beside old
+        ' lines it could not delete. Only the items of this single response are collected; no
+        ' further page is requested.
         Try
             Dim url As String = $"ledger_entries/{entryId}/ledger_entry_lines"
             Dim response = Await _httpClient.GetAsync(url)
@@ -437,12 +438,10 @@ Public Class PennylaneApiClient
                 End If
                 Return lineIds
             Else
-                ' Return an empty list when the request fails
-                Return New List(Of Long)
+                Throw New Exception(GetErrorMessage(response.StatusCode, Await response.Content.ReadAsStringAsync()))
             End If
         Catch ex As Exception
-            ' For safety, return an empty list if the existing lines can't be read
-            Return New List(Of Long)
+            Throw New PennylaneApiException($"Impossible de lire les lignes existantes de l'entrée {entryId} : {ex.Message}", ex)
         End Try
     End Function
 

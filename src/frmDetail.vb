@@ -237,7 +237,11 @@ Public Class frmDetail
     Public Shared Async Function SendCaisseToPennylaneAsync(idCaisse As Integer, idMag As Integer) As Task
         ' The Pennylane object is disposed only after the awaited send completes or fails.
         Using p As New Pennylane(idMag)
-            Await p.ProcessSaveCaisseToPennylaneAsync(idCaisse)
+            Try
+                Await p.ProcessSaveCaisseToPennylaneAsync(idCaisse)
+            Catch ex As Exception
+                ' A failed send has already been logged, recorded and shown to the user.
+            End Try
         End Using
     End Function
 

@@ -382,23 +382,34 @@ Public Class Pennylane
 
         Catch ex As PennylaneApiException
             ' Catch order matters: the specific exception types must come before Exception.
-            ' Each handler logs the error, records a status and shows a message. Exceptions
+            ' Each handler logs the error, records a status and shows a message, then the
+            ' exception goes on to the caller, so a batch counts the failure. Exceptions
             ' raised inside the handlers themselves are not caught here.
             HandlePennylaneApiException(ex, caisseId)
+            Throw
         Catch ex As ArgumentException
             HandleConfigurationError(ex, caisseId)
+            Throw
         Catch ex As System.Net.Http.HttpRequestException
             HandleNetworkError(ex, caisseId)
+            Throw
         Catch ex As System.Net.WebException
             HandleNetworkError(ex, caisseId)
+            Throw
         Catch ex As TaskCanceledException
             HandleTimeoutError(ex, caisseId)
+            Throw
         Catch ex As Exception
             HandleUnexpectedError(ex, caisseId)
+            Throw
         Finally
             ' The client is Nothing if its constructor threw, hence the null-conditional call.
             client?.Dispose()
         End Try
+
+        ' An unsuccessful response has been recorded and shown above; the caller still learns
+        ' that the send failed.
+        If Not response.Success Then Throw New PennylaneApiException(response.Message)
     End Function
 
 End Class

@@ -80,17 +80,24 @@ Public Class SendTests
         Assert.True(second.UpdateDate > first.UpdateDate)
         Assert.Equal(expected, Lines(first.PennylaneEntryId))
         Assert.Empty(_api.Entry(first.PennylaneEntryId)("ledger_entry_lines").Where(Function(l) firstLineIds.Contains(CLng(l("id")))))
+
+        ' When the old lines can't be read (the sandbox token is refused), the update stops there.
+        def.gUseSandBox = True
+        Assert.Equal({"Erreur inattendue"}, Await Answering(Function() frmDetail.SendCaisseToPennylaneAsync(1, Mag)))
+        Assert.Equal("Erreur_Inattendue", Status(1).Status)
+        Assert.Contains("Impossible de lire les lignes existantes", Status(1).ErrorMessage)
     End Function
 
     <Fact>
-    Public Async Function AGapOverOneCentGoesToTheMiscellaneousAccounts() As Task
-        AddTill(2, cash:=50.5D)
+    Public Async Function AnyGapGoesToTheMiscellaneousAccounts() As Task
+        AddTill(2, cash:=50.01D)
         AddTill(3, cash:=49.5D)
-        Dim p As New Pennylane(Mag)
-        Await p.ProcessSaveCaisseToPennylaneAsync(2)
-        Await p.ProcessSaveCaisseToPennylaneAsync(3)
+        Assert.Empty(Await Answering(Async Function()
+                                         Await frmDetail.SendCaisseToPennylaneAsync(2, Mag)
+                                         Await frmDetail.SendCaisseToPennylaneAsync(3, Mag)
+                                     End Function))
 
-        Assert.Equal("758 0.00 0.50", Lines(Status(2).PennylaneEntryId).Last())
+        Assert.Equal("758 0.00 0.01", Lines(Status(2).PennylaneEntryId).Last())
         Assert.Equal("658 0.50 0.00", Lines(Status(3).PennylaneEntryId).Last())
     End Function
 
@@ -98,10 +105,9 @@ Public Class SendTests
     Public Async Function EachFailureRecordsItsOwnStatusAndTellsTheUser() As Task
         AddTill(4, closed:=False)
         AddTill(5, withStats:=False)
-        AddTill(6, cash:=50.01D)
+        AddTill(6)
         AddTill(7)
-        Dim p As New Pennylane(Mag)
-        Dim send = Function(id As Integer) Answering(Function() p.ProcessSaveCaisseToPennylaneAsync(id))
+        Dim send = Function(id As Integer) Answering(Function() frmDetail.SendCaisseToPennylaneAsync(id, Mag))
 
         Assert.Equal({"Erreur inattendue"}, Await send(4))
         Assert.Equal("Erreur_Inattendue", Status(4).Status)
@@ -110,10 +116,12 @@ Public Class SendTests
         Assert.Equal({"Erreur inattendue"}, Await send(5))
         Assert.Contains("Statistiques non validees", Status(5).ErrorMessage)
 
-        ' Payments off the sales by exactly 0.01 add no miscellaneous line, and the API refuses the entry.
+        ' An empty revenue account passes the configuration check, and the API refuses the entry.
+        def.gConfig.RevenueAccount20 = ""
         Assert.Equal({"Erreur Pennylane"}, Await send(6))
         Assert.Equal("Erreur_Validation", Status(6).Status)
-        Assert.Contains("n'est pas équilibrée", Status(6).ErrorMessage)
+        Assert.Contains("ledger_account_id est requis", Status(6).ErrorMessage)
+        def.gConfig.RevenueAccount20 = "7062"
 
         def.gConfig.JournalId = ""
         Assert.Equal({"Erreur de configuration"}, Await send(7))
@@ -137,10 +145,18 @@ Public Class SendTests
     Public Async Function ABatchSendsEachTillAndLogsItsSummary() As Task
         AddTill(8)
         AddTill(9)
-        Await New Pennylane(Mag).ProcessMultipleCaissesAsync(New List(Of Integer) From {8, 9})
+        AddTill(10, closed:=False)
+        Assert.Equal({"Erreur inattendue"}, Await Answering(Function() New Pennylane(Mag).ProcessMultipleCaissesAsync(New List(Of Integer) From {8, 9, 10})))
 
         Assert.Equal({"Synchronisé", "Synchronisé"}, {Status(8).Status, Status(9).Status})
-        Assert.Contains("Traitement par lot terminé. Succès : 2, Erreurs : 0", Log())
+        Assert.Contains("Traitement par lot terminé. Succès : 2, Erreurs : 1, Nouvelles tentatives nécessaires : 0", Log())
+
+        ' A refused entry (the sandbox token) is an error, and is tried once more.
+        AddTill(11)
+        def.gUseSandBox = True
+        Assert.Equal({"Erreur Pennylane", "Erreur Pennylane"}, Await Answering(Function() New Pennylane(Mag).ProcessMultipleCaissesAsync(New List(Of Integer) From {11})))
+        Assert.Contains("Traitement par lot terminé. Succès : 0, Erreurs : 1, Nouvelles tentatives nécessaires : 1", Log())
+        Assert.Contains("Total des succès : 0, Total des erreurs : 1", Log())
     End Function
 
     <Fact>
