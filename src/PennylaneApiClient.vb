@@ -341,8 +341,7 @@ Public Class PennylaneApiClient
                 els.Add("journal_id", JournalId)
                 els.Add("ledger_entry_lines", lines)
 
-                Dim jsonString1 As String = JsonConvert.SerializeObject(els)
-                Dim content = New StringContent(jsonString1, Encoding.UTF8, "application/json")
+                Dim content = New StringContent(JsonConvert.SerializeObject(els), Encoding.UTF8, "application/json")
 
                 Dim url = $"ledger_entries/{cashData.PennylaneEntryId}"
 
@@ -357,10 +356,9 @@ Public Class PennylaneApiClient
                     .LedgerEntryLines = ledgerEntryLines
                 }
 
-                Dim jsonString2 = JsonConvert.SerializeObject(request)
-                Dim content = New StringContent(jsonString2, Encoding.UTF8, "application/json")
+                Dim content = New StringContent(JsonConvert.SerializeObject(request), Encoding.UTF8, "application/json")
 
-                Dim url = $"ledger_entries"
+                Dim url = "ledger_entries"
 
                 response = Await _httpClient.PostAsync(url, content)
             End If
