@@ -114,7 +114,7 @@ Public Class CaissePennylane
             Return Me._IdCaisse
         End Get
         Set(ByVal value As Integer)
-            If ((Me._IdCaisse <> value) = True) Then
+            If (Me._IdCaisse <> value) Then
                 Me.SendPropertyChanging()
                 Me._IdCaisse = value
                 Me.SendPropertyChanged("IdCaisse")
@@ -163,7 +163,7 @@ Public Class CaissePennylane
             Return Me._UpdateDate
         End Get
         Set(ByVal value As Date)
-            If ((Me._UpdateDate <> value) = True) Then
+            If (Me._UpdateDate <> value) Then
                 Me.SendPropertyChanging()
                 Me._UpdateDate = value
                 Me.SendPropertyChanged("UpdateDate")
