@@ -166,9 +166,9 @@ Public Class PennylaneApiClient
         End If
     End Sub
 
-    '''<Summary>
+    ''' <summary>
     '''save une caisse validé/clôturé dans le grand lvre comptable Pennylane.
-    '''<Summary>
+    ''' </summary>
     Public Async Function SaveCaisseAsync(CaisseId As Integer) As Task(Of PennylaneResponse)
         Try
             Dim cashData = GetCaisseData(CaisseId)
@@ -183,9 +183,9 @@ Public Class PennylaneApiClient
         End Try
     End Function
 
-    ''' <Summary>
+    ''' <summary>
     '''Publie ou met à jour l'entrée de grand livre dans Pennylane.
-    '''<Summary>
+    ''' </summary>
     Private Async Function PostOrPutLedgerEntryAsync(cashData As CaisseData) As Task(Of PennylaneResponse)
         Try
             ' Construire les lignes d'entrée de grand livre pour équilibrer l'entrée
@@ -412,9 +412,9 @@ Public Class PennylaneApiClient
         End Try
     End Function
 
-    ''' <Summary>
+    ''' <summary>
     '''Recherche les lignes d'entrée de grand livre existantes depuis Pennylane.
-    '''<Summary>
+    ''' </summary>
     Private Async Function GetExistingLedgerEntryLinesAsync(entryId As String) As Task(Of List(Of Long))
         ' Any failure, HTTP or parsing, throws, so an update never adds its new lines beside old
         ' lines it could not delete. Only the items of this single response are collected; no
